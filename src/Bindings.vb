@@ -38,9 +38,12 @@ Public Class Bindings
         If currentSelection = "" And ddl.SelectedIndex > 0 Then currentSelection = ddl.SelectedItem.Value
         ddl.ClearSelection()
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         If currentSelection <> "" Then
             Dim i As Integer
             For i = 0 To ddl.Items.Count - 1
@@ -73,9 +76,12 @@ Public Class Bindings
         ddl.ClearSelection()
         Dim conString As String = System.Configuration.ConfigurationSettings.AppSettings("sqlConn")
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         If currentSelection <> "" Then SelectItemByValue(ddl, currentSelection)
         If addItem <> "" Then
             ddl.Items.Insert(0, "")
@@ -100,9 +106,12 @@ Public Class Bindings
         ddl.ClearSelection()
         Dim conString As String = System.Configuration.ConfigurationSettings.AppSettings("sqlConn")
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         ddl.Items.Insert(0, "")
         ddl.Items(0).Value = "0"
         If currentSelection <> "" Then SelectItemByValue(ddl, currentSelection)
@@ -114,9 +123,12 @@ Public Class Bindings
         ddl.ClearSelection()
         Dim conString As String = System.Configuration.ConfigurationSettings.AppSettings("sqlConn")
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         If currentSelection <> "" Then SelectItemByValue(ddl, currentSelection)
     End Sub
 
@@ -127,9 +139,12 @@ Public Class Bindings
         ddl.Items.Clear()
         Dim conString As String = System.Configuration.ConfigurationSettings.AppSettings("sqlConn")
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         If ddl.Items.FindByText(ExtraItemText) Is Nothing Then
             ddl.Items.Insert(0, ExtraItemText)
             ddl.Items(0).Value = "0"
@@ -144,9 +159,12 @@ Public Class Bindings
         ddl.Items.Clear()
         Dim conString As String = System.Configuration.ConfigurationSettings.AppSettings("sqlConn")
         Dim dr As SqlDataReader = SqlHelper.ExecuteReader(conString, strSp, parameterValues)
-        ddl.DataSource = dr
-        ddl.DataBind()
-        If Not dr Is Nothing Then dr.Close()
+        Try
+            ddl.DataSource = dr
+            ddl.DataBind()
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+        End Try
         ddl.Items.Insert(0, ExtraItemText)
         If currentSelection <> "" Then SelectItemByValue(ddl, currentSelection)
     End Sub
@@ -198,7 +216,7 @@ Public Class Bindings
 
     Shared Function [Int](ByVal str As String) As Integer
         Dim retVal As Integer = 0
-        If str.Length > 0 AndAlso IsNumeric(str) Then retVal = Convert.ToInt32(str)
+        If str.Length > 0 AndAlso IsNumeric(str) Then Integer.TryParse(str, retVal)
         Return retVal
     End Function
 
@@ -210,7 +228,7 @@ Public Class Bindings
 
     Shared Function [Int](ByVal tb As TextBox) As Integer
         Dim retVal As Integer = 0
-        If tb.Text.Length > 0 AndAlso IsNumeric(tb.Text) Then retVal = Convert.ToInt32(tb.Text)
+        If tb.Text.Length > 0 AndAlso IsNumeric(tb.Text) Then Integer.TryParse(tb.Text, retVal)
         Return retVal
     End Function
 
@@ -291,8 +309,8 @@ Public Class Bindings
     Shared Function ValidInteger(ByVal str As String, Optional ByVal minVal As Integer = -2) As Boolean
         Dim retVal As Boolean = False
         If IsNumeric(str) Then
-            Dim i As Integer = Convert.ToInt32(str)
-            If i >= minVal Then retVal = True
+            Dim i As Integer
+            If Integer.TryParse(str, i) AndAlso i >= minVal Then retVal = True
         End If
         Return retVal
     End Function

@@ -36,7 +36,7 @@ Public Class Formatting
     End Function
 
     Public Shared Function NullDdl(ByVal val As DropDownList) As String
-        If val.SelectedIndex = 0 Or val.SelectedItem.Value = "0" Then
+        If val.SelectedIndex <= 0 OrElse val.SelectedItem.Value = "0" Then
             Return Nothing
         Else
             Return val.SelectedItem.Value

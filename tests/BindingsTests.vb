@@ -68,6 +68,8 @@ Public Class BindingsTests
         Assert.Equal(0.0, Bindings.Money(New TextBox With {.Text = "abc"}))
         Assert.Equal(7, Bindings.Int(New TextBox With {.Text = "7"}))
         Assert.Equal(0, Bindings.Int("x7"))
+        Assert.Equal(0, Bindings.Int("12.5"))
+        Assert.Equal(0, Bindings.Int(New TextBox With {.Text = "1,000"}))
     End Sub
 
     <Fact>
@@ -137,6 +139,7 @@ Public Class BindingsTests
         Assert.True(Bindings.ValidInteger("3", 3))
         Assert.False(Bindings.ValidInteger("2", 3))
         Assert.False(Bindings.ValidInteger("abc"))
+        Assert.False(Bindings.ValidInteger("12.5"))
     End Sub
 
 End Class
