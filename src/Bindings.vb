@@ -253,9 +253,9 @@ Public Class Bindings
 
     Shared Sub ShowErrors(ByVal p As Page)
         If Not p.FindControl("ValidationSummary1") Is Nothing Then
-            Dim ltl As ValidationSummary = CType(p.FindControl("ValidationSummary1"), ValidationSummary)
-            ltl.ShowSummary = True
-            ltl.ShowMessageBox = False
+            Dim summary As ValidationSummary = CType(p.FindControl("ValidationSummary1"), ValidationSummary)
+            summary.ShowSummary = True
+            summary.ShowMessageBox = False
         End If
     End Sub
 

@@ -81,10 +81,10 @@ Public Class Formatting
     End Function
 
     Public Shared Function FormatCurrency(ByVal oMoney As String) As String
-        Dim ionAmount As Double = 0
-        If IsNumeric(oMoney) Then ionAmount = Convert.ToDouble(oMoney)
-        Dim ionBucketA As String = String.Format("{0:c}", ionAmount).Replace("$", "")
-        Return "$" & ionBucketA
+        Dim amount As Double = 0
+        If IsNumeric(oMoney) Then amount = Convert.ToDouble(oMoney)
+        Dim amountText As String = String.Format("{0:c}", amount).Replace("$", "")
+        Return "$" & amountText
     End Function
 
     Public Shared Function IsValidQuerystring(ByVal query As String) As Boolean
