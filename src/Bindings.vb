@@ -283,7 +283,7 @@ Public Class Bindings
     End Sub
 
     Shared Sub SetBoolRbl(ByVal rbl As RadioButtonList, ByVal boolVal As Boolean)
-        Dim boolStr As String = Convert.ToString(Convert.ToBoolean(boolVal))
+        Dim boolStr As String = Convert.ToString(boolVal)
         If Not rbl.Items.FindByValue(boolStr) Is Nothing Then
             rbl.ClearSelection()
             rbl.Items.FindByValue(boolStr).Selected = True

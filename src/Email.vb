@@ -24,8 +24,6 @@ Public Class Email
             System.Web.Mail.SmtpMail.Send(mailMsg)
             retVal = True
         Catch e As System.Web.HttpException
-            Dim ex As System.Web.HttpException = CType(e, System.Web.HttpException)
-            Dim str As String = ex.Message
         End Try
         Return retVal
     End Function
